@@ -813,6 +813,8 @@ Loopback:
             TopImagePanel.BackgroundImage = My.Resources.NewSchemaUpdate
             lblVersion.Text = "Version: " & My.Application.Info.Version.ToString
             lblVersion.BackColor = Drawing.Color.Transparent
+            If Props.Caption <> "" Then lblUpdatingDatabase.Text = Props.Caption
+            If Props.ClosingCaption <> "" Then ClosingCaption = Props.ClosingCaption
         Catch ex As Exception
             RadMessageBox.Show(ex.Message, "Picture Error", Windows.Forms.MessageBoxButtons.OK, RadMessageIcon.Error)
         End Try

@@ -1,0 +1,181 @@
+Imports System.IO
+
+<Collection("Server")>
+Public Class MainWindowTests
+    Private ReadOnly Sql As SqlServerFixture
+
+    Public Sub New(fixture As SqlServerFixture)
+        Sql = fixture
+    End Sub
+
+    Private Function Backups(db As String) As String()
+        Return Directory.GetFiles(Sql.DataFolder, db.ToUpper() & "_PREUPDATE_BACKUP_*.BAK")
+    End Function
+
+    <Fact>
+    Public Sub UpdateBacksUpChangesSchemaShowsCaptionsAndWritesSucceeded()
+        Sql.CreateShop("ShopOk")
+        Dim props = Sql.Props("ShopOk")
+        props.Caption = "Updating Shop"
+        props.ClosingCaption = "Shop is up to date"
+        Dim form = NewMain(props)
+        Dim topCaption As String = Nothing
+        RunMain(form, Sub() If topCaption Is Nothing Then topCaption = form.lblUpdatingDatabase.Text)
+
+        Assert.Equal("Updating Shop", topCaption)
+        Assert.Equal("Shop is up to date", form.lblCompletionCaption.Text)
+        Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopOk")))
+        Dim backup As String = Backups("ShopOk").Single()
+        Assert.Equal("SQLite format 3", Text.Encoding.ASCII.GetString(File.ReadAllBytes(backup), 0, 15))
+        Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
+        Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'Customers' AND COLUMN_NAME = 'Email'")))
+        Assert.Contains("CREATE TABLE [dbo].[Orders]", File.ReadAllText(SqlServerFixture.Bin("output.sql")))
+    End Sub
+
+    <Fact>
+    Public Sub BackupSettingsDecideWhetherAndWhereToBackUp()
+        Sql.CreateShop("ShopSettings")
+        Dim form = NewMain(Sql.Props("ShopSettings"))
+        Dim run As Boolean, folder As String = ""
+        Dim dataFolder As String = Sql.DataFolder & Path.DirectorySeparatorChar
+
+        form.GetBackupInfo(run, folder)
+        Assert.True(run)
+        Assert.Equal(dataFolder, folder)
+
+        Sql.Execute("ShopSettings", "INSERT INTO globalconfig (SuppressPreUpdateBackup, PreUpdateBackupFilePath) VALUES (0, '/srv/backups/')")
+        form.GetBackupInfo(run, folder)
+        Assert.True(run)
+        Assert.Equal("/srv/backups/", folder)
+
+        Sql.Execute("ShopSettings", "UPDATE globalconfig SET PreUpdateBackupFilePath = NULL")
+        folder = ""
+        form.GetBackupInfo(run, folder)
+        Assert.Equal(dataFolder, folder)
+
+        Sql.Execute("ShopSettings", "UPDATE globalconfig SET SuppressPreUpdateBackup = 1")
+        folder = "unchanged"
+        form.GetBackupInfo(run, folder)
+        Assert.False(run)
+        Assert.Equal("unchanged", folder)
+    End Sub
+
+    <Fact>
+    Public Sub CancelledBackupAsksThenTheUpdateCarriesOn()
+        Sql.CreateShop("ShopNoBackup")
+        Dim form = NewMain(Sql.Props("ShopNoBackup"))
+        Dim asked As Boolean
+        RunMain(form, Sub()
+                          If form.btnCancelBackup.Visible AndAlso Not asked Then
+                              asked = True
+                              Post(AddressOf form.btnCancelBackup.PerformClick)
+                          End If
+                          Answer("Cancel", DialogResult.Yes)
+                      End Sub)
+
+        Assert.True(asked)
+        Assert.Empty(Backups("ShopNoBackup"))
+        Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopNoBackup")))
+    End Sub
+
+    <Fact>
+    Public Sub ScriptBatchesRunInOneTransactionAndFailuresRollBack()
+        Sql.CreateShop("ShopScripts")
+        Dim form = NewMain(Sql.Props("ShopScripts"))
+        form.tmrLoad.Enabled = False
+        Dim good As String = Path.GetTempFileName(), bad As String = Path.GetTempFileName()
+        File.WriteAllText(good, "CREATE TABLE Notes (Id int NULL)" & vbCrLf & "PRINT '<COMP>Notes table made'" & vbCrLf & "GO" & vbCrLf & "PRINT '<SKIP>Nothing to skip'")
+        File.WriteAllText(bad, "CREATE TABLE Extras (Id int NULL)" & vbCrLf & "GO" & vbCrLf & "SELECT * FROM NoSuchTable")
+
+        Assert.Null(form.ExecuteFile(good))
+        Assert.NotNull(form.ExecuteFile(bad))
+
+        Dim log As String = LogText(form)
+        Assert.Contains("Notes table made", log)
+        Assert.Contains("Nothing to skip", log)
+        Assert.DoesNotContain("<COMP>", log)
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(log.ToUpper(), "CHANGED DATABASE CONTEXT").Count)
+        Assert.Contains("SQL: ", log)
+        Assert.Contains("SELECT * FROM NoSuchTable", log)
+        Assert.Equal(1, CInt(Sql.Execute("ShopScripts", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Notes'")))
+        Assert.Equal(0, CInt(Sql.Execute("ShopScripts", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Extras'")))
+    End Sub
+
+    <Fact>
+    Public Sub CancelDuringTheCompareAsksStopsAndFails()
+        Sql.CreateShop("ShopCancel")
+        Sql.Execute("ShopCancel", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Dim form = NewMain(Sql.Props("ShopCancel"))
+        Dim clicked As Boolean, failedShown As Boolean
+        RunMain(form, Sub()
+                          If Not clicked AndAlso form.rtxtHidden.Text.Contains("Attempting to read from snapshot file") Then
+                              clicked = True
+                              Post(AddressOf form.btnCancel.PerformClick)
+                          End If
+                          Answer("Cancel", DialogResult.Yes)
+                          Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault()
+                          If failed IsNot Nothing Then
+                              failedShown = True
+                              Post(AddressOf failed.btnOK.PerformClick)
+                          End If
+                      End Sub)
+
+        Assert.True(failedShown)
+        Assert.Contains("The operation was cancelled", form.rtxtHidden.Text)
+        Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopCancel")))
+        Assert.Equal(0, CInt(Sql.Execute("ShopCancel", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
+    End Sub
+
+    <Fact>
+    Public Sub FailureWritesTheRtfLogRetriesMinimisesAndQuits()
+        Sql.CreateShop("ShopFails")
+        Sql.Execute("ShopFails", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Dim preSql As String = Path.GetTempFileName()
+        File.WriteAllText(preSql, "SELECT * FROM NoSuchTable")
+        Dim props = Sql.Props("ShopFails")
+        props.PreUpdateSQLFilePath = preSql
+        Dim form = NewMain(props)
+        Dim shown As Integer, minimised As Boolean
+        RunMain(form, Sub()
+                          Answer("File Save Error", DialogResult.OK)
+                          If form.WindowState = FormWindowState.Minimized Then
+                              minimised = True
+                              form.WindowState = FormWindowState.Normal
+                          End If
+                          Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault(Function(f) f.Visible)
+                          If failed Is Nothing Then Return
+                          shown += 1
+                          Select Case shown
+                              Case 1 : Post(AddressOf failed.btnRetry.PerformClick)
+                              Case 2 : Post(AddressOf failed.Close)
+                              Case Else : Post(AddressOf failed.btnOK.PerformClick)
+                          End Select
+                      End Sub)
+
+        Assert.Equal(3, shown)
+        Assert.True(minimised)
+        Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopFails")))
+        Dim rtf As String = File.ReadAllText(form.RTFFilePath)
+        Assert.StartsWith("{\rtf1", rtf)
+        Assert.Contains("Database Update Failed.", rtf)
+        Assert.Contains("SELECT * FROM NoSuchTable", rtf)
+    End Sub
+
+    <Fact>
+    Public Sub DraggingMovesTheWindowButNotOffTheScreen()
+        Dim form = NewMain(Sql.Props("master"))
+        form.tmrLoad.Enabled = False
+        form.Show()
+        form.Location = New Drawing.Point(100, 100)
+        form.MouseDownCode(New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
+        form.MouseMoveCode(New MouseEventArgs(MouseButtons.Left, 0, 30, 25, 0))
+        form.MouseUpCode()
+        Assert.Equal(New Drawing.Point(120, 115), form.Location)
+
+        form.MouseDownCode(New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
+        form.MouseMoveCode(New MouseEventArgs(MouseButtons.Left, 0, 10 - 500, 10, 0))
+        form.MouseUpCode()
+        Assert.Equal(New Drawing.Point(120, 115), form.Location)
+        form.Close()
+    End Sub
+End Class
