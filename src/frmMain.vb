@@ -512,12 +512,13 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' args.Message may hold several messages separated by "^". Each starts with a 6-character tag,
-    ''' and the text after the tag is what gets logged.
+    ''' The messages may hold several parts separated by "^". Each starts with a 6-character tag,
+    ''' and the text after the tag is what gets logged. They are read from args.Errors, since
+    ''' Mono's args.Message repeats the text.
     ''' </summary>
     Private Sub OnInfoMessage(ByVal sender As Object, ByVal args As SqlInfoMessageEventArgs)
         Dim strInfo As String
-        Dim strMessages() As String = args.Message.Split("^")
+        Dim strMessages() As String = String.Join("^", args.Errors.Cast(Of SqlError).Select(Function(x) x.Message)).Split("^")
         Dim strFirstSix As String
         If booMainCancelButtonPressed Then
             Throw New Exception("The operation was cancelled")

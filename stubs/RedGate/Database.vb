@@ -186,7 +186,6 @@ Namespace RedGate.SQLCompare.Engine
                 cn.Open()
 
                 Report("Reading tables", 10)
-                Dim tableNames As New List(Of String)
                 Query(cn, "SELECT TABLE_NAME, TABLE_TYPE FROM INFORMATION_SCHEMA.TABLES",
                       Sub(r)
                           If CStr(r("TABLE_TYPE")) = "BASE TABLE" Then Tables(CStr(r("TABLE_NAME"))) = New TableDef With {.Name = CStr(r("TABLE_NAME"))}

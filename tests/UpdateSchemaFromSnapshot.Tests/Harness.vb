@@ -27,6 +27,9 @@ Public Class SqlServerFixture
             If line Is Nothing Then Throw New Exception("The SQL Server stand-in stopped before listening")
             If line.StartsWith("Listening") Then Exit Do
         Loop
+        ' The program reads Snapshot.snp from AppDir(), which under the test host lacks its
+        ' trailing separator.
+        If AppDir() <> Bin("") Then File.Copy(Bin("Snapshot.snp"), AppDir() & "Snapshot.snp", True)
     End Sub
 
     Public Shared Function Bin(name As String) As String
@@ -36,9 +39,12 @@ Public Class SqlServerFixture
     ''' <summary>Creates a copy of the sample database (Sample.sql with Shop renamed).</summary>
     Public Sub CreateShop(name As String)
         Dim script As String = File.ReadAllText(Bin("Sample.sql")).Replace("[Shop]", "[" & name & "]")
-        For Each batch In script.Split(New String() {vbCrLf & "GO" & vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-            Execute("master", batch)
-        Next
+        Using conn As New SqlConnection(ConnectionString("master"))
+            conn.Open()
+            For Each batch In script.Split(New String() {vbCrLf & "GO" & vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+                Call New SqlCommand(batch, conn).ExecuteNonQuery()
+            Next
+        End Using
     End Sub
 
     Public Function ConnectionString(database As String, Optional pwd As String = Password) As String
@@ -84,19 +90,20 @@ Public Module Ui
     ''' while the program sits in its own loops and modal dialogs.
     ''' </summary>
     Public Sub PumpUntil(done As Func(Of Boolean), Optional onTick As Action = Nothing, Optional seconds As Integer = 90)
-        Dim busy As Boolean
+        Dim busy As Boolean, until As Date = Now.AddSeconds(seconds)
         Dim timer As New Timer With {.Interval = 150}
         AddHandler timer.Tick, Sub()
                                    If busy OrElse onTick Is Nothing Then Return
                                    busy = True
                                    Try
+                                       ' Past the time, every dialog gets OK (Quit on the failure dialog).
+                                       If Now > until Then Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList().ForEach(Sub(f) f.DialogResult = DialogResult.OK)
                                        onTick()
                                    Finally
                                        busy = False
                                    End Try
                                End Sub
         timer.Start()
-        Dim until As Date = Now.AddSeconds(seconds)
         Try
             Do Until done()
                 If Now > until Then Throw New TimeoutException()

@@ -29,7 +29,7 @@ Public Class MainWindowTests
         Assert.Equal("SQLite format 3", Text.Encoding.ASCII.GetString(File.ReadAllBytes(backup), 0, 15))
         Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
         Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'Customers' AND COLUMN_NAME = 'Email'")))
-        Assert.Contains("CREATE TABLE [dbo].[Orders]", File.ReadAllText(SqlServerFixture.Bin("output.sql")))
+        Assert.Contains("CREATE TABLE [dbo].[Orders]", File.ReadAllText(AppDir() & "output.sql"))
     End Sub
 
     <Fact>
