@@ -85,7 +85,7 @@ Public Class FrmStartup
         Catch ex As Exception
             ' The inner message is appended when present, since the outer one may not name the
             ' cause.
-            RadMessageBox.Show(Me, ex.Message & IIf(ex.InnerException IsNot Nothing, vbCrLf & vbCrLf & ex.InnerException.Message, ""), "Connection to SQL Server Failed", MessageBoxButtons.OK, RadMessageIcon.Error)
+            RadMessageBox.Show(Me, ex.Message & If(ex.InnerException IsNot Nothing, vbCrLf & vbCrLf & ex.InnerException.Message, ""), "Connection to SQL Server Failed", MessageBoxButtons.OK, RadMessageIcon.Error)
         Finally
             Cursor.Current = mouse
         End Try

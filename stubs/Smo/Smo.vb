@@ -80,6 +80,8 @@ Namespace Microsoft.SqlServer.Management.Smo
 
         Public Sub ExecuteNonQuery(ByVal sqlCommand As String)
             UseDatabase()
+            ' A script ending in GO leaves an empty batch, which has nothing to run.
+            If sqlCommand = "" Then Return
             Using cmd = _server.ConnectionContext.CreateCommand(sqlCommand)
                 cmd.ExecuteNonQuery()
             End Using

@@ -20,7 +20,7 @@ Public Class CommandLineTests
     <Fact>
     Public Sub SwitchesInAnyCaseAndPrefixRunTheUpdate()
         Sql.CreateShop("ShopCli")
-        Dim program = StartProgram(String.Format("/s 127.0.0.1 -d ShopCli -pt {0} -u {1} /P {2} -Regpath SOFTWARE\UsfsTests /REGFIELD ShopCli", Sql.Port, SqlServerFixture.Login, SqlServerFixture.Password))
+        Dim program = StartProgram(String.Format("/s 127.0.0.1 -d ShopCli -pt {0} -u {1} /P {2} -Regpath SOFTWARE\\UsfsTests /REGFIELD ShopCli", Sql.Port, SqlServerFixture.Login, SqlServerFixture.Password))
         Assert.True(program.WaitForExit(150000))
         Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopCli")))
         Assert.Equal(1, CInt(Sql.Execute("ShopCli", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))

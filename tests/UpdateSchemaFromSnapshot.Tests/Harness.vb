@@ -29,7 +29,8 @@ Public Class SqlServerFixture
         Loop
         ' The program reads Snapshot.snp from AppDir(), which under the test host lacks its
         ' trailing separator.
-        If AppDir() <> Bin("") Then File.Copy(Bin("Snapshot.snp"), AppDir() & "Snapshot.snp", True)
+        If Not AppDir().EndsWith(Path.DirectorySeparatorChar) Then File.Copy(Bin("Snapshot.snp"), AppDir() & "Snapshot.snp", True)
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\UsfsTests", False)
     End Sub
 
     Public Shared Function Bin(name As String) As String

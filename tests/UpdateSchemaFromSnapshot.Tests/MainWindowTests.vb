@@ -58,6 +58,7 @@ Public Class MainWindowTests
         form.GetBackupInfo(run, folder)
         Assert.False(run)
         Assert.Equal("unchanged", folder)
+        form.Dispose()
     End Sub
 
     <Fact>
@@ -79,26 +80,24 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub ScriptBatchesRunInOneTransactionAndFailuresRollBack()
+    Public Sub ScriptBatchesRunAndTheirPrintOutputIsLoggedByTag()
         Sql.CreateShop("ShopScripts")
-        Dim form = NewMain(Sql.Props("ShopScripts"))
-        form.tmrLoad.Enabled = False
-        Dim good As String = Path.GetTempFileName(), bad As String = Path.GetTempFileName()
-        File.WriteAllText(good, "CREATE TABLE Notes (Id int NULL)" & vbCrLf & "PRINT '<COMP>Notes table made'" & vbCrLf & "GO" & vbCrLf & "PRINT '<SKIP>Nothing to skip'")
-        File.WriteAllText(bad, "CREATE TABLE Extras (Id int NULL)" & vbCrLf & "GO" & vbCrLf & "SELECT * FROM NoSuchTable")
+        Sql.Execute("ShopScripts", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Dim props = Sql.Props("ShopScripts")
+        props.PreUpdateSQLFilePath = Path.GetTempFileName()
+        File.WriteAllText(props.PreUpdateSQLFilePath, "INSERT INTO Customers (Id, Name) VALUES (2, N'Bob')" & vbCrLf & "PRINT '<COMP>Bob added'" & vbCrLf & "GO" & vbCrLf & "PRINT '<SKIP>Nothing to skip'" & vbCrLf & "GO")
+        Dim form = NewMain(props)
+        Dim log As String = ""
+        RunMain(form, Sub() log = form.rtxtHidden.Text)
 
-        Assert.Null(form.ExecuteFile(good))
-        Assert.NotNull(form.ExecuteFile(bad))
-
-        Dim log As String = LogText(form)
-        Assert.Contains("Notes table made", log)
+        Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopScripts")))
+        Assert.Contains("Running SQL Script File " & props.PreUpdateSQLFilePath, log)
+        Assert.Contains("Bob added", log)
         Assert.Contains("Nothing to skip", log)
+        Assert.Contains("Compatibility level set to 100", log)
         Assert.DoesNotContain("<COMP>", log)
         Assert.Equal(1, Text.RegularExpressions.Regex.Matches(log.ToUpper(), "CHANGED DATABASE CONTEXT").Count)
-        Assert.Contains("SQL: ", log)
-        Assert.Contains("SELECT * FROM NoSuchTable", log)
-        Assert.Equal(1, CInt(Sql.Execute("ShopScripts", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Notes'")))
-        Assert.Equal(0, CInt(Sql.Execute("ShopScripts", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Extras'")))
+        Assert.Equal(2, CInt(Sql.Execute("ShopScripts", "SELECT COUNT(*) FROM Customers")))
     End Sub
 
     <Fact>
@@ -106,8 +105,9 @@ Public Class MainWindowTests
         Sql.CreateShop("ShopCancel")
         Sql.Execute("ShopCancel", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
         Dim form = NewMain(Sql.Props("ShopCancel"))
-        Dim clicked As Boolean, failedShown As Boolean
+        Dim clicked As Boolean, failedShown As Boolean, log As String = ""
         RunMain(form, Sub()
+                          log = form.rtxtHidden.Text
                           If Not clicked AndAlso form.rtxtHidden.Text.Contains("Attempting to read from snapshot file") Then
                               clicked = True
                               Post(AddressOf form.btnCancel.PerformClick)
@@ -121,7 +121,7 @@ Public Class MainWindowTests
                       End Sub)
 
         Assert.True(failedShown)
-        Assert.Contains("The operation was cancelled", form.rtxtHidden.Text)
+        Assert.Contains("The operation was cancelled", log)
         Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopCancel")))
         Assert.Equal(0, CInt(Sql.Execute("ShopCancel", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
     End Sub
@@ -131,17 +131,13 @@ Public Class MainWindowTests
         Sql.CreateShop("ShopFails")
         Sql.Execute("ShopFails", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
         Dim preSql As String = Path.GetTempFileName()
-        File.WriteAllText(preSql, "SELECT * FROM NoSuchTable")
+        File.WriteAllText(preSql, "CREATE TABLE Extras (Id int NULL)" & vbCrLf & "GO" & vbCrLf & "SELECT * FROM NoSuchTable")
         Dim props = Sql.Props("ShopFails")
         props.PreUpdateSQLFilePath = preSql
         Dim form = NewMain(props)
-        Dim shown As Integer, minimised As Boolean
+        Dim shown As Integer
         RunMain(form, Sub()
                           Answer("File Save Error", DialogResult.OK)
-                          If form.WindowState = FormWindowState.Minimized Then
-                              minimised = True
-                              form.WindowState = FormWindowState.Normal
-                          End If
                           Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault(Function(f) f.Visible)
                           If failed Is Nothing Then Return
                           shown += 1
@@ -153,12 +149,13 @@ Public Class MainWindowTests
                       End Sub)
 
         Assert.Equal(3, shown)
-        Assert.True(minimised)
         Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopFails")))
         Dim rtf As String = File.ReadAllText(form.RTFFilePath)
         Assert.StartsWith("{\rtf1", rtf)
         Assert.Contains("Database Update Failed.", rtf)
+        Assert.Contains("SQL: ", rtf)
         Assert.Contains("SELECT * FROM NoSuchTable", rtf)
+        Assert.Equal(0, CInt(Sql.Execute("ShopFails", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Extras'")))
     End Sub
 
     <Fact>

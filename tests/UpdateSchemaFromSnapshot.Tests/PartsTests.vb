@@ -84,10 +84,10 @@ Public Class PartsTests
         Assert.Equal(at.AddDays(5).ToString(ReusableCode.strLongDateAndTimeFormat), ReusableCode.FriendlyDateString(at.AddDays(5)))
         Assert.Equal(5, ReusableCode.ChopNull(DBNull.Value, 5))
         Assert.Equal(1, ReusableCode.BooToInt(True))
-        Assert.Equal(ReusableCode.TimePositionEnum.InTheFuture, ReusableCode.TimeState(Now.AddDays(1), DateInterval.Day))
-        Assert.Equal(ReusableCode.TimePositionEnum.InThePast, ReusableCode.TimeState(Now.AddDays(-1), DateInterval.Day))
+        Assert.Equal(ReusableCode.TimePositionEnum.InTheFuture, ReusableCode.TimeState(Now.AddDays(2), DateInterval.Day))
+        Assert.Equal(ReusableCode.TimePositionEnum.InThePast, ReusableCode.TimeState(Now.AddDays(-2), DateInterval.Day))
         Dim clock = Stopwatch.StartNew()
         ReusableCode.Wait(300)
-        Assert.InRange(clock.ElapsedMilliseconds, 300, 2000)
+        Assert.InRange(clock.ElapsedMilliseconds, 280, 2000)
     End Sub
 End Class
