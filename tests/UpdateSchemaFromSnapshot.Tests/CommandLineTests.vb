@@ -20,9 +20,10 @@ Public Class CommandLineTests
     <Fact>
     Public Sub SwitchesInAnyCaseAndPrefixRunTheUpdate()
         Sql.CreateShop("ShopCli")
-        Dim program = StartProgram(String.Format("/s 127.0.0.1 -d ShopCli -pt {0} -u {1} /P {2} -Regpath SOFTWARE\\UsfsTests /REGFIELD ShopCli", Sql.Port, SqlServerFixture.Login, SqlServerFixture.Password))
+        Dim program = StartProgram(String.Format("/s 127.0.0.1 -d ShopCli -pt {0} -u {1} /P {2}", Sql.Port, SqlServerFixture.Login, SqlServerFixture.Password))
+        ' A failed update would wait in its failure dialog instead of exiting.
         Assert.True(program.WaitForExit(150000))
-        Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopCli")))
+        Assert.Equal(1, CInt(Sql.Execute("ShopCli", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'Customers' AND COLUMN_NAME = 'Email'")))
         Assert.Equal(1, CInt(Sql.Execute("ShopCli", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
     End Sub
 

@@ -127,6 +127,31 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub FailingSynchronisationBatchIsLoggedWithItsSqlAndRolledBack()
+        Sql.CreateShop("ShopBadSync")
+        Sql.Execute("ShopBadSync", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Dim snapshot As String = AppDir() & "Snapshot.snp", original As String = File.ReadAllText(snapshot)
+        File.WriteAllText(snapshot, original.Replace("""Name"" Type=""nvarchar(50)""", """Name"" Type=""nvarchar(80)"""))
+        Dim form = NewMain(Sql.Props("ShopBadSync"))
+        Dim log As String = ""
+        Try
+            RunMain(form, Sub()
+                              log = form.rtxtHidden.Text
+                              Answer("File Save Error", DialogResult.OK)
+                              Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault(Function(f) f.Visible)
+                              If failed IsNot Nothing Then Post(AddressOf failed.btnOK.PerformClick)
+                          End Sub)
+        Finally
+            File.WriteAllText(snapshot, original)
+        End Try
+
+        Assert.Contains("SQL Execution Failed", log)
+        Assert.Contains("ALTER TABLE [dbo].[Customers] ALTER COLUMN [Name] nvarchar(80)", log)
+        Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopBadSync")))
+        Assert.Equal(0, CInt(Sql.Execute("ShopBadSync", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
+    End Sub
+
+    <Fact>
     Public Sub FailureWritesTheRtfLogRetriesMinimisesAndQuits()
         Sql.CreateShop("ShopFails")
         Sql.Execute("ShopFails", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
@@ -134,6 +159,8 @@ Public Class MainWindowTests
         File.WriteAllText(preSql, "CREATE TABLE Extras (Id int NULL)" & vbCrLf & "GO" & vbCrLf & "SELECT * FROM NoSuchTable")
         Dim props = Sql.Props("ShopFails")
         props.PreUpdateSQLFilePath = preSql
+        ' The log's name has minute resolution: an earlier test's log would keep this one from being saved.
+        Array.ForEach(Directory.GetFiles(Path.GetDirectoryName(AppDir() & "x"), "*.rtf"), AddressOf File.Delete)
         Dim form = NewMain(props)
         Dim shown As Integer
         RunMain(form, Sub()
