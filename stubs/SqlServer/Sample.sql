@@ -1,3 +1,4 @@
+-- Sample database for the SQL Server stand-in: Shop, with the settings table and what the sample snapshot changes.
 CREATE DATABASE [Shop]
 GO
 USE [Shop]

@@ -19,10 +19,15 @@ Public Class MainWindowTests
         props.Caption = "Updating Shop"
         props.ClosingCaption = "Shop is up to date"
         Dim form = NewMain(props)
-        Dim topCaption As String = Nothing
-        RunMain(form, Sub() If topCaption Is Nothing Then topCaption = form.lblUpdatingDatabase.Text)
+        Dim topCaption As String = Nothing, barTexts As New List(Of String)
+        RunMain(form, Sub()
+                          If topCaption Is Nothing Then topCaption = form.lblUpdatingDatabase.Text
+                          If form.ProgressBar.Value1 > 0 Then barTexts.Add(form.ProgressBar.Value1 & " %|" & form.ProgressBar.Text)
+                      End Sub)
 
         Assert.Equal("Updating Shop", topCaption)
+        Assert.NotEmpty(barTexts)
+        Assert.All(barTexts, Sub(pair) Assert.Equal(pair.Split("|"c)(0), pair.Split("|"c)(1)))
         Assert.Equal("Shop is up to date", form.lblCompletionCaption.Text)
         Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopOk")))
         Dim backup As String = Backups("ShopOk").Single()
