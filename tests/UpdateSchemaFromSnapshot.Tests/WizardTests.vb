@@ -35,6 +35,27 @@ Public Class WizardTests
         wizard.Close()
     End Sub
 
+    Private Shared Function Descendants(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Descendants(c)))
+    End Function
+
+    <Fact>
+    Public Sub BrowsePutsTheChosenSnapshotInThePathBox()
+        Dim snapshot As String = SqlServerFixture.Bin("Snapshot.snp")
+        Dim wizard As New FrmStartup
+        wizard.Show()
+        Post(AddressOf CType(wizard.Controls("btnBrowseSnapshotPath"), Button).PerformClick)
+        PumpUntil(Function() wizard.Controls("txtSnapshotPath").Text <> "",
+                  Sub()
+                      Dim dialog = OpenForm("Select the file to import.")
+                      If dialog Is Nothing Then Return
+                      Descendants(dialog).OfType(Of ComboBox).First(Function(c) c.Text = "").Text = snapshot
+                      Descendants(dialog).OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                  End Sub)
+        Assert.Equal(snapshot, wizard.Controls("txtSnapshotPath").Text)
+        wizard.Close()
+    End Sub
+
     <Fact>
     Public Sub FailedConnectionIsReported()
         Dim wizard = Connect("127.0.0.1,1")
