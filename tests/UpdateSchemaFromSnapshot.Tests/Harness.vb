@@ -37,8 +37,11 @@ Public Class SqlServerFixture
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
     End Function
 
-    ''' <summary>Creates a copy of the sample database (Sample.sql with Shop renamed).</summary>
-    Public Sub CreateShop(name As String)
+    ''' <summary>
+    ''' Creates a copy of the sample database (Sample.sql with Shop renamed), with a settings row
+    ''' that suppresses the pre-update backup when asked.
+    ''' </summary>
+    Public Sub CreateShop(name As String, Optional suppressBackup As Boolean = False)
         Dim script As String = File.ReadAllText(Bin("Sample.sql")).Replace("[Shop]", "[" & name & "]")
         Using conn As New SqlConnection(ConnectionString("master"))
             conn.Open()
@@ -46,10 +49,11 @@ Public Class SqlServerFixture
                 Call New SqlCommand(batch, conn).ExecuteNonQuery()
             Next
         End Using
+        If suppressBackup Then Execute(name, "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
     End Sub
 
-    Public Function ConnectionString(database As String, Optional pwd As String = Password) As String
-        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID={2};Password={3}", Port, database, Login, pwd)
+    Public Function ConnectionString(database As String) As String
+        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID={2};Password={3}", Port, database, Login, Password)
     End Function
 
     Public Function Execute(database As String, sql As String) As Object
@@ -133,6 +137,11 @@ Public Module Ui
         Application.OpenForms(0).BeginInvoke(act)
     End Sub
 
+    ''' <summary>The failure dialog, when it is showing.</summary>
+    Public Function FailedDialog() As frmFailed
+        Return Application.OpenForms.OfType(Of frmFailed).FirstOrDefault(Function(f) f.Visible)
+    End Function
+
     ''' <summary>Creates the main window as Startup does, without starting it.</summary>
     Public Function NewMain(props As clsFormProps) As frmMain
         MainForm = New frmMain()
@@ -145,13 +154,4 @@ Public Module Ui
         form.Show()
         PumpUntil(Function() form.IsDisposed, onTick, 150)
     End Sub
-
-    ''' <summary>Gives tmrUI time to move the queued log lines into the editors.</summary>
-    Public Function LogText(form As frmMain) As String
-        Dim until As Date = Now.AddMilliseconds(600)
-        Do While Now < until
-            Application.DoEvents()
-        Loop
-        Return form.rtxtHidden.Text
-    End Function
 End Module

@@ -86,8 +86,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub ScriptBatchesRunAndTheirPrintOutputIsLoggedByTag()
-        Sql.CreateShop("ShopScripts")
-        Sql.Execute("ShopScripts", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Sql.CreateShop("ShopScripts", suppressBackup:=True)
         Dim props = Sql.Props("ShopScripts")
         props.PreUpdateSQLFilePath = Path.GetTempFileName()
         File.WriteAllText(props.PreUpdateSQLFilePath, "INSERT INTO Customers (Id, Name) VALUES (2, N'Bob')" & vbCrLf & "PRINT '<COMP>Bob added'" & vbCrLf & "GO" & vbCrLf & "PRINT '<SKIP>Nothing to skip'" & vbCrLf & "GO")
@@ -107,8 +106,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub CancelDuringTheCompareAsksStopsAndFails()
-        Sql.CreateShop("ShopCancel")
-        Sql.Execute("ShopCancel", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Sql.CreateShop("ShopCancel", suppressBackup:=True)
         Dim form = NewMain(Sql.Props("ShopCancel"))
         Dim clicked As Boolean, failedShown As Boolean, log As String = ""
         RunMain(form, Sub()
@@ -118,7 +116,7 @@ Public Class MainWindowTests
                               Post(AddressOf form.btnCancel.PerformClick)
                           End If
                           Answer("Cancel", DialogResult.Yes)
-                          Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault()
+                          Dim failed = FailedDialog()
                           If failed IsNot Nothing Then
                               failedShown = True
                               Post(AddressOf failed.btnOK.PerformClick)
@@ -133,8 +131,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub FailingSynchronisationBatchIsLoggedWithItsSqlAndRolledBack()
-        Sql.CreateShop("ShopBadSync")
-        Sql.Execute("ShopBadSync", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Sql.CreateShop("ShopBadSync", suppressBackup:=True)
         Dim snapshot As String = AppDir() & "Snapshot.snp", original As String = File.ReadAllText(snapshot)
         File.WriteAllText(snapshot, original.Replace("""Name"" Type=""nvarchar(50)""", """Name"" Type=""nvarchar(80)"""))
         Dim form = NewMain(Sql.Props("ShopBadSync"))
@@ -143,7 +140,7 @@ Public Class MainWindowTests
             RunMain(form, Sub()
                               log = form.rtxtHidden.Text
                               Answer("File Save Error", DialogResult.OK)
-                              Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault(Function(f) f.Visible)
+                              Dim failed = FailedDialog()
                               If failed IsNot Nothing Then Post(AddressOf failed.btnOK.PerformClick)
                           End Sub)
         Finally
@@ -158,8 +155,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub FailureWritesTheRtfLogRetriesMinimisesAndQuits()
-        Sql.CreateShop("ShopFails")
-        Sql.Execute("ShopFails", "INSERT INTO globalconfig (SuppressPreUpdateBackup) VALUES (1)")
+        Sql.CreateShop("ShopFails", suppressBackup:=True)
         Dim preSql As String = Path.GetTempFileName()
         File.WriteAllText(preSql, "CREATE TABLE Extras (Id int NULL)" & vbCrLf & "GO" & vbCrLf & "SELECT * FROM NoSuchTable")
         Dim props = Sql.Props("ShopFails")
@@ -170,7 +166,7 @@ Public Class MainWindowTests
         Dim shown As Integer
         RunMain(form, Sub()
                           Answer("File Save Error", DialogResult.OK)
-                          Dim failed = Application.OpenForms.OfType(Of frmFailed).FirstOrDefault(Function(f) f.Visible)
+                          Dim failed = FailedDialog()
                           If failed Is Nothing Then Return
                           shown += 1
                           Select Case shown
