@@ -23,7 +23,7 @@ Public Class clsFormProps
             .Database = Database
             .Location = Server
             .UserName = UserName
-            .Password = IIf(DecryptString, EncryptString(Password), Password)
+            .Password = If(DecryptString, EncryptString(Password), Password)
             .IncludePort = UsePort
             .Port = PortNumber
             .UseIntegratedSecurity = WindowsAuth

@@ -824,13 +824,14 @@ Loopback:
 
     ''' <summary>
     ''' Besides cancelling the compare, the flag stops ExecuteFile after the current batch and makes
-    ''' OnInfoMessage throw.
+    ''' OnInfoMessage throw. It is set only when the user confirms the cancel, or when no compare
+    ''' has started.
     ''' </summary>
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         If Schema IsNot Nothing Then
             Schema.CancelOperation()
         End If
-        booMainCancelButtonPressed = True
+        booMainCancelButtonPressed = Schema Is Nothing OrElse Schema.Cancel
     End Sub
 
     Public Sub New()

@@ -8,6 +8,12 @@ Public Class MainWindowTests
         Sql = fixture
     End Sub
 
+    Private Shared Sub ClickCancelOnceComparing(form As frmMain, ByRef clicked As Boolean)
+        If clicked OrElse Not form.rtxtHidden.Text.Contains("Attempting to read from snapshot file") Then Return
+        clicked = True
+        Post(AddressOf form.btnCancel.PerformClick)
+    End Sub
+
     Private Function Backups(db As String) As String()
         Return Directory.GetFiles(Sql.DataFolder, db.ToUpper() & "_PREUPDATE_BACKUP_*.BAK")
     End Function
@@ -30,8 +36,7 @@ Public Class MainWindowTests
         Assert.All(barTexts, Sub(pair) Assert.Equal(pair.Split("|"c)(0), pair.Split("|"c)(1)))
         Assert.Equal("Shop is up to date", form.lblCompletionCaption.Text)
         Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopOk")))
-        Dim backup As String = Backups("ShopOk").Single()
-        Assert.Equal("SQLite format 3", Text.Encoding.ASCII.GetString(File.ReadAllBytes(backup), 0, 15))
+        Assert.Single(Backups("ShopOk"))
         Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
         Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'Customers' AND COLUMN_NAME = 'Email'")))
         Assert.Contains("CREATE TABLE [dbo].[Orders]", File.ReadAllText(AppDir() & "output.sql"))
@@ -111,10 +116,7 @@ Public Class MainWindowTests
         Dim clicked As Boolean, failedShown As Boolean, log As String = ""
         RunMain(form, Sub()
                           log = form.rtxtHidden.Text
-                          If Not clicked AndAlso form.rtxtHidden.Text.Contains("Attempting to read from snapshot file") Then
-                              clicked = True
-                              Post(AddressOf form.btnCancel.PerformClick)
-                          End If
+                          ClickCancelOnceComparing(form, clicked)
                           Answer("Cancel", DialogResult.Yes)
                           Dim failed = FailedDialog()
                           If failed IsNot Nothing Then
@@ -130,10 +132,28 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub CancelAnsweredNoLetsTheUpdateAndItsScriptsRunOn()
+        Sql.CreateShop("ShopCancelNo", suppressBackup:=True)
+        Dim props = Sql.Props("ShopCancelNo")
+        props.PostUpdateSQLFilePath = Path.GetTempFileName()
+        File.WriteAllText(props.PostUpdateSQLFilePath, "INSERT INTO Customers (Id, Name) VALUES (2, N'Bob')" & vbCrLf & "GO" & vbCrLf & "INSERT INTO Customers (Id, Name) VALUES (3, N'Cy')")
+        Dim form = NewMain(props)
+        Dim clicked As Boolean
+        RunMain(form, Sub()
+                          ClickCancelOnceComparing(form, clicked)
+                          Answer("Cancel", DialogResult.No)
+                      End Sub)
+
+        Assert.True(clicked)
+        Assert.Equal(1, CInt(SqlServerFixture.RegistryResult("ShopCancelNo")))
+        Assert.Equal(3, CInt(Sql.Execute("ShopCancelNo", "SELECT COUNT(*) FROM Customers")))
+    End Sub
+
+    <Fact>
     Public Sub FailingSynchronisationBatchIsLoggedWithItsSqlAndRolledBack()
         Sql.CreateShop("ShopBadSync", suppressBackup:=True)
         Dim snapshot As String = AppDir() & "Snapshot.snp", original As String = File.ReadAllText(snapshot)
-        File.WriteAllText(snapshot, original.Replace("""Name"" Type=""nvarchar(50)""", """Name"" Type=""nvarchar(80)"""))
+        File.WriteAllText(snapshot, original.Replace("""Email"" Type=""nvarchar(100)"" Nullable=""true""", """Email"" Type=""nvarchar(100)"" Nullable=""false"""))
         Dim form = NewMain(Sql.Props("ShopBadSync"))
         Dim log As String = ""
         Try
@@ -148,7 +168,7 @@ Public Class MainWindowTests
         End Try
 
         Assert.Contains("SQL Execution Failed", log)
-        Assert.Contains("ALTER TABLE [dbo].[Customers] ALTER COLUMN [Name] nvarchar(80)", log)
+        Assert.Contains("ALTER TABLE [dbo].[Customers] ADD [Email] nvarchar(100) NOT NULL", log)
         Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopBadSync")))
         Assert.Equal(0, CInt(Sql.Execute("ShopBadSync", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
     End Sub

@@ -19,6 +19,9 @@ Public Class PartsTests
         props.SetDatabaseDetails()
 
         Assert.NotEqual(SqlServerFixture.Password, props.Password)
+        Dim plain As New clsFormProps With {.Password = New String("p"c, 41)}
+        plain.SetDatabaseDetails()
+        Assert.Equal(plain.Password, plain.DatabaseDetails.Password)
         Using conn As New SqlConnection(props.DatabaseDetails.GetSQLConnectionString())
             conn.Open()
         End Using
