@@ -248,7 +248,14 @@ Public Class Engine
                     RunSqlite(toks, sig, more) : Return
                 End If
             Case "ALTER"
-                If w1 = "DATABASE" Then AlterDatabase(toks, sig) Else RunSqlite(toks, sig, more) : Return
+                Dim at = sig.FindLastIndex(Function(t) t.Up() = "ALTER")
+                If w1 = "DATABASE" Then
+                    AlterDatabase(toks, sig)
+                ElseIf w1 = "TABLE" AndAlso at > 2 AndAlso at + 2 < sig.Count AndAlso sig(at + 1).Up() = "COLUMN" Then
+                    AlterColumn(toks, sig, at)
+                Else
+                    RunSqlite(toks, sig, more) : Return
+                End If
             Case "IF", "DECLARE", "EXEC", "EXECUTE", "WHILE", "GOTO", "RETURN", "MERGE", "ELSE", "END", "TRY", "CATCH", "THROW", "GRANT"
                 Throw Unsupported(toks)
             Case Else
@@ -443,6 +450,40 @@ Public Class Engine
             Case Else
                 Throw Unsupported(toks)
         End Select
+    End Sub
+
+    ' ALTER TABLE t ALTER COLUMN c definition: SQLite has no such statement, so the table is rebuilt with the
+    ' column's new definition and its rows copied (NULLs into NOT NULL are refused); views find it by name.
+    Private Sub AlterColumn(toks As List(Of Token), sig As List(Of Token), at As Integer)
+        Dim table = Sql.SplitName(Sql.StatementText(sig.GetRange(2, at - 2))).Last(), column = sig(at + 2)
+        Dim c = Conn(Db)
+        EnsureTran(c)
+        Dim name = TryCast(Scalar(c, "SELECT name FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE" & Hidden, table), String)
+        If name Is Nothing Then Throw New ServerError(4902, 16, "Cannot find the object """ & table & """ because it does not exist or you do not have permissions.")
+        ' The column's definition in the CREATE TABLE text runs from its name to the next top-level , or ).
+        Dim parts = Sql.Tokenize(CStr(Scalar(c, "SELECT sql FROM main.sqlite_master WHERE name = @p0", name)))
+        Dim depth = 0, head = False, start = -1
+        For i = 0 To parts.Count - 1
+            Dim t = parts(i)
+            If Not t.IsSig() Then Continue For
+            If start >= 0 AndAlso depth = 1 AndAlso (t.Text = "," OrElse t.Text = ")") Then
+                parts.RemoveRange(start, i - start)
+                parts.Insert(start, New Token(TokKind.Word, column.Text & " " & Sql.Rewrite(toks.Skip(toks.IndexOf(column) + 1).ToList(), New List(Of String)).Trim()))
+                Exit For
+            End If
+            If head AndAlso t.IsName(Sql.Unquote(column)) Then start = i
+            head = (depth = 1 AndAlso t.Text = ",") OrElse (depth = 0 AndAlso t.Text = "(")
+            If t.Text = "(" Then depth += 1
+            If t.Text = ")" Then depth -= 1
+        Next
+        If start < 0 Then Throw New ServerError(4924, 16, "ALTER TABLE ALTER COLUMN failed because column '" & Sql.Unquote(column) & "' does not exist in table '" & name & "'.")
+        Dim quoted = """" & name.Replace("""", """""") & """"
+        Exec(c, "PRAGMA legacy_alter_table = ON")
+        Exec(c, "DROP TABLE IF EXISTS __ss_rebuild")
+        Exec(c, "CREATE TABLE __ss_rebuild " & Sql.StatementText(parts.Skip(parts.FindIndex(Function(t) t.Text = "(")).ToList()))
+        Exec(c, "INSERT INTO __ss_rebuild SELECT * FROM " & quoted)
+        Exec(c, "DROP TABLE " & quoted)
+        Exec(c, "ALTER TABLE __ss_rebuild RENAME TO " & quoted)
     End Sub
 
     ' BACKUP DATABASE x TO DISK = 'path' [WITH ..., STATS = n]: copies the file in steps, reporting progress.

@@ -1,6 +1,5 @@
 ' Stand-in for Microsoft SQL Server: T-SQL tokens, statement splitting and the rewrites for SQLite.
 Imports System.Collections.Generic
-Imports System.Globalization
 Imports System.Linq
 
 Public Enum TokKind
@@ -122,12 +121,8 @@ Public Module Sql
     End Function
 
     Public Function Literal(v As Object) As Token
-        If v Is Nothing OrElse TypeOf v Is DBNull Then Return New Token(TokKind.Word, "NULL")
-        If TypeOf v Is String Then Return New Token(TokKind.Str, "'" & CStr(v).Replace("'", "''") & "'")
-        If TypeOf v Is Boolean Then Return New Token(TokKind.Num, If(CBool(v), "1", "0"))
-        If TypeOf v Is DateTime Then Return New Token(TokKind.Str, "'" & CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) & "'")
-        If TypeOf v Is Byte() Then Return New Token(TokKind.Num, "X'" & BitConverter.ToString(CType(v, Byte())).Replace("-", "") & "'")
-        Return New Token(TokKind.Num, Convert.ToString(v, CultureInfo.InvariantCulture))
+        If TypeOf v Is DBNull Then Return New Token(TokKind.Word, "NULL")
+        Return New Token(TokKind.Str, "'" & CStr(v).Replace("'", "''") & "'")
     End Function
 
     ' sp_executesql parameters become literals in the text.

@@ -441,76 +441,14 @@ Public Class Session
         End Try
     End Sub
 
+    ' Only nvarchar parameters of up to 4000 characters are sent: type, max length, collation, length, text.
     Private Shared Function ReadValue(d As Byte(), ByRef pos As Integer) As Object
-        Dim type = d(pos)
-        pos += 1
-        Select Case type
-            Case &HE7, &HA7, &HA5 ' nvarchar, varchar, varbinary
-                Dim max = BitConverter.ToUInt16(d, pos)
-                pos += If(type = &HA5, 2, 7)
-                Dim bytes As Byte()
-                If max = &HFFFF Then
-                    Dim total = BitConverter.ToInt64(d, pos)
-                    pos += 8
-                    If total = -1 Then Return DBNull.Value
-                    Dim ms As New MemoryStream
-                    Do
-                        Dim chunk = BitConverter.ToInt32(d, pos)
-                        pos += 4
-                        If chunk = 0 Then Exit Do
-                        ms.Write(d, pos, chunk) : pos += chunk
-                    Loop
-                    bytes = ms.ToArray()
-                Else
-                    Dim n = BitConverter.ToUInt16(d, pos)
-                    pos += 2
-                    If n = &HFFFF Then Return DBNull.Value
-                    bytes = New Byte(n - 1) {}
-                    Array.Copy(d, pos, bytes, 0, n) : pos += n
-                End If
-                If type = &HE7 Then Return Encoding.Unicode.GetString(bytes)
-                If type = &HA7 Then Return Encoding.GetEncoding(1252).GetString(bytes)
-                Return bytes
-            Case &H26, &H68, &H6D ' intN, bitN, floatN
-                pos += 1
-                Dim n = d(pos)
-                pos += 1
-                Dim at = pos
-                pos += n
-                If n = 0 Then Return DBNull.Value
-                If type = &H68 Then Return d(at) <> 0
-                If type = &H6D Then Return If(n = 4, CDbl(BitConverter.ToSingle(d, at)), BitConverter.ToDouble(d, at))
-                Select Case n
-                    Case 1 : Return CLng(d(at))
-                    Case 2 : Return CLng(BitConverter.ToInt16(d, at))
-                    Case 4 : Return CLng(BitConverter.ToInt32(d, at))
-                    Case Else : Return BitConverter.ToInt64(d, at)
-                End Select
-            Case &H6A, &H6C ' decimal, numeric
-                pos += 3
-                Dim n = d(pos)
-                Dim scale = d(pos - 1)
-                pos += 1
-                Dim at = pos
-                pos += n
-                If n = 0 Then Return DBNull.Value
-                Dim v As Decimal = 0
-                For i = n - 1 To 1 Step -1
-                    v = v * 256 + d(at + i)
-                Next
-                v /= CDec(Math.Pow(10, scale))
-                Return If(d(at) = 1, v, -v)
-            Case &H6F ' datetimeN
-                pos += 1
-                Dim n = d(pos)
-                pos += 1
-                Dim at = pos
-                pos += n
-                If n = 0 Then Return DBNull.Value
-                If n = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(d, at)).AddMinutes(BitConverter.ToUInt16(d, at + 2))
-                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(d, at)).AddMilliseconds(BitConverter.ToInt32(d, at + 4) * 10.0 / 3)
-            Case Else
-                Throw New NotSupportedException("parameter type 0x" & type.ToString("X2"))
-        End Select
+        If d(pos) <> &HE7 OrElse BitConverter.ToUInt16(d, pos + 1) = &HFFFF Then Throw New NotSupportedException("parameter type 0x" & d(pos).ToString("X2"))
+        pos += 8
+        Dim n = BitConverter.ToUInt16(d, pos)
+        pos += 2
+        If n = &HFFFF Then Return DBNull.Value
+        pos += n
+        Return Encoding.Unicode.GetString(d, pos - n, n)
     End Function
 End Class

@@ -174,20 +174,6 @@ Namespace Telerik.WinControls.UI
             _owner.ShowState(item)
         End Sub
 
-        Protected Overrides Sub SetItem(index As Integer, item As ListViewDataItem)
-            Me(index).Owner = Nothing
-            MyBase.SetItem(index, item)
-            item.Owner = _owner
-            _owner.BaseItems(index) = item
-            _owner.ShowState(item)
-        End Sub
-
-        Protected Overrides Sub RemoveItem(index As Integer)
-            Me(index).Owner = Nothing
-            MyBase.RemoveItem(index)
-            _owner.BaseItems.RemoveAt(index)
-        End Sub
-
         Protected Overrides Sub ClearItems()
             For Each existing In Me
                 existing.Owner = Nothing

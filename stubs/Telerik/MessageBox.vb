@@ -22,12 +22,6 @@ Namespace Telerik.WinControls
             Dim results As DialogResult()
             Dim closeResult As DialogResult
             Select Case buttons
-                Case MessageBoxButtons.OKCancel
-                    results = {DialogResult.OK, DialogResult.Cancel} : closeResult = DialogResult.Cancel
-                Case MessageBoxButtons.AbortRetryIgnore
-                    results = {DialogResult.Abort, DialogResult.Retry, DialogResult.Ignore} : closeResult = DialogResult.Abort
-                Case MessageBoxButtons.YesNoCancel
-                    results = {DialogResult.Yes, DialogResult.No, DialogResult.Cancel} : closeResult = DialogResult.Cancel
                 Case MessageBoxButtons.YesNo
                     results = {DialogResult.Yes, DialogResult.No} : closeResult = DialogResult.No
                 Case MessageBoxButtons.RetryCancel
