@@ -458,10 +458,11 @@ Public Class Engine
         Dim table = Sql.SplitName(Sql.StatementText(sig.GetRange(2, at - 2))).Last(), column = sig(at + 2)
         Dim c = Conn(Db)
         EnsureTran(c)
-        Dim name = TryCast(Scalar(c, "SELECT name FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE" & Hidden, table), String)
-        If name Is Nothing Then Throw New ServerError(4902, 16, "Cannot find the object """ & table & """ because it does not exist or you do not have permissions.")
+        Dim o = Objects(c, "'table'").FirstOrDefault(Function(x) CStr(x(0)).Equals(table, StringComparison.OrdinalIgnoreCase))
+        If o Is Nothing Then Throw New ServerError(4902, 16, "Cannot find the object """ & table & """ because it does not exist or you do not have permissions.")
+        Dim name = CStr(o(0))
         ' The column's definition in the CREATE TABLE text runs from its name to the next top-level , or ).
-        Dim parts = Sql.Tokenize(CStr(Scalar(c, "SELECT sql FROM main.sqlite_master WHERE name = @p0", name)))
+        Dim parts = Sql.Tokenize(CStr(o(2)))
         Dim depth = 0, head = False, start = -1
         For i = 0 To parts.Count - 1
             Dim t = parts(i)
