@@ -76,6 +76,7 @@ Public Class AsyncDatabaseMethods
 
 			'Store the date the snapshot was created
 			SharedInfo.datSnapshotCreated = pstDatabase.DateScripted
+			Return True
 
 		Catch ex As Exception
 			PstEx = ex

@@ -133,7 +133,9 @@ Partial Class PercentageProgressBar
 
 					ProgressBarRenderer.DrawHorizontalChunks(g, fillRect)
 				Else
-					e.Graphics.FillRectangle(New SolidBrush(Color.FromArgb(10, 36, 106)), fillRect)
+					Using fillBrush As New SolidBrush(Color.FromArgb(10, 36, 106))
+						e.Graphics.FillRectangle(fillBrush, fillRect)
+					End Using
 				End If
 			Catch ex As Exception
 
@@ -141,9 +143,8 @@ Partial Class PercentageProgressBar
 		End If
 
 		If DisplayStyle = ProgressBarDisplayText.Percentage Then
-			' This shows the raw Value, which is a percentage only when Maximum is 100; 50 of 200
-			' shows 50%.
-			text = Value.ToString() + "%"
+			' Value as a share of Maximum; 50 of 200 shows 25%.
+			text = CInt(progressPercent * 100).ToString() + "%"
 		Else
 			text = CustomText
 		End If

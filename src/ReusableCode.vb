@@ -6,7 +6,7 @@ Public Class ReusableCode
 
 	Public Const strLongDateAndTimeFormat As String = "dddd, d MMMM yyyy h:mm tt"
 	Public Const strLongDateFormat As String = "dddd, d MMMM yyyy"
-	Public Const strSQLDateAndTime As String = "yyyy-MM-dd hh:mm:ss"
+	Public Const strSQLDateAndTime As String = "yyyy-MM-dd HH:mm:ss"
 	Public Const strRTFFormat As String = "yyyy.MMM.dd"
 	Public Const strFileSaveFormat As String = "dddd d MMMM yyyy h mm tt"
 

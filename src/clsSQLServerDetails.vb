@@ -110,7 +110,7 @@ Public Class clsSQLServerDetails
                     GetSQLStringRet = GetSQLStringRet & ";Integrated Security=SSPI;"
                 Else
                     GetSQLStringRet = GetSQLStringRet & _
-                        ";User ID=" & UserName & ";Pwd=" & Password & ";Trusted_Connection=False;"
+                        KeyValue("User ID", UserName) & KeyValue("Pwd", Password) & ";Trusted_Connection=False;"
                 End If
 
             Case SQLStringTypeEnum.SQLODBC     ' ... use odbc connection type (System.Data.ODBC)
@@ -119,12 +119,22 @@ Public Class clsSQLServerDetails
                         ";Database=" & Database & ";Trusted_Connection=Yes;"
                 Else
                     GetSQLStringRet = "Driver={SQL Native Client};Server=" & Location & IIf(IncludePort, "," & Port, "") & _
-                        ";Database=" & Database & ";Uid=" & UserName & ";Pwd=" & Password & ";"
+                        ";Database=" & Database & KeyValue("Uid", UserName, True) & KeyValue("Pwd", Password, True) & ";"
                 End If
         End Select
 
         Return GetSQLStringRet
 
+    End Function
+
+    ''' <summary>
+    ''' ";keyword=value", the value quoted when it holds a semicolon, an equals sign, a quote or a
+    ''' space (ODBC: braces when it holds a semicolon), so it cannot end the entry early.
+    ''' </summary>
+    Private Shared Function KeyValue(keyword As String, value As String, Optional useOdbcRules As Boolean = False) As String
+        Dim builder As New System.Text.StringBuilder(";")
+        System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(builder, keyword, value, useOdbcRules)
+        Return builder.ToString()
     End Function
 
     ''' <summary>

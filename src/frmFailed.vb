@@ -4,16 +4,14 @@ Imports System.Windows.Forms
 Public Class frmFailed
 
     ''' <summary>
-    ''' Quit gives OK, Retry gives Retry and the title bar close gives Ignore. A Cancel result
-    ''' blocks closing.
+    ''' Quit gives OK, Retry gives Retry and the title bar close gives Ignore, whether the
+    ''' framework has left the result at None or set it to Cancel for the close.
     ''' </summary>
     Private Sub frmFailed_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' When you hit the close button to the top Right, make it the equivalent of Ignore
         Select Case DialogResult
-            Case DialogResult.None
+            Case DialogResult.None, DialogResult.Cancel
                 DialogResult = DialogResult.Ignore
-            Case DialogResult.Cancel
-                e.Cancel = True
         End Select
     End Sub
 

@@ -132,7 +132,7 @@ Public Class frmMain
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
             Dim objT As clsFormat = TryCast(obj, clsFormat)
             If objT Is Nothing Then Return 0
-            If objT.CurrentColour = Me.CurrentColour AndAlso objT.CurrentWeight = objT.CurrentWeight Then
+            If objT.CurrentColour = Me.CurrentColour AndAlso objT.CurrentWeight = Me.CurrentWeight Then
                 Return -1
             Else
                 Return 0
@@ -704,6 +704,7 @@ Retakeschema:
 
 
         'Check we didn't get a failure in the code above
+CheckFailure:
         If booFailed Then
             ' Queued after the Finally's progress reset. The drain below ensures every queued
             ' line, this one included, is in rtxtHidden before it is exported.
@@ -769,6 +770,9 @@ Loopback:
             'Are we running a post update SQL script?
             If Not Props.PostUpdateSQLFilePath = "" Then
                 Exec = ExecuteFile(Props.PostUpdateSQLFilePath)
+                ' A failing post-update script fails the update like any earlier step.
+                booFailed = Exec IsNot Nothing
+                If booFailed Then GoTo CheckFailure
             End If
 
             lblCompletionCaption.Visible = True
@@ -798,6 +802,7 @@ Loopback:
         End If
         If RegKey IsNot Nothing Then
             RegKey.SetValue(Props.RegKeyField, Value, RegistryValueKind.DWord)
+            RegKey.Close()
         End If
     End Sub
 

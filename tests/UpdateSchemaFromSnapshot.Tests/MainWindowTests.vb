@@ -40,6 +40,7 @@ Public Class MainWindowTests
         Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Orders'")))
         Assert.Equal(1, CInt(Sql.Execute("ShopOk", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'Customers' AND COLUMN_NAME = 'Email'")))
         Assert.Contains("CREATE TABLE [dbo].[Orders]", File.ReadAllText(AppDir() & "output.sql"))
+        Assert.True(New AsyncDatabaseMethods().LoadSnapshotFile(Nothing, New RedGate.SQLCompare.Engine.Database(), Nothing, Nothing))
     End Sub
 
     <Fact>
@@ -183,20 +184,23 @@ Public Class MainWindowTests
         ' The log's name has minute resolution: an earlier test's log would keep this one from being saved.
         Array.ForEach(Directory.GetFiles(Path.GetDirectoryName(AppDir() & "x"), "*.rtf"), AddressOf File.Delete)
         Dim form = NewMain(props)
-        Dim shown As Integer
+        Dim shown As Integer, last As frmFailed = Nothing
         RunMain(form, Sub()
                           Answer("File Save Error", DialogResult.OK)
                           Dim failed = FailedDialog()
-                          If failed Is Nothing Then Return
+                          If failed Is Nothing OrElse failed Is last Then Return
+                          last = failed
                           shown += 1
                           Select Case shown
                               Case 1 : Post(AddressOf failed.btnRetry.PerformClick)
                               Case 2 : Post(AddressOf failed.Close)
+                              ' The close box as Windows reports it: the result is Cancel when closing starts.
+                              Case 3 : failed.DialogResult = DialogResult.Cancel
                               Case Else : Post(AddressOf failed.btnOK.PerformClick)
                           End Select
                       End Sub)
 
-        Assert.Equal(3, shown)
+        Assert.Equal(4, shown)
         Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopFails")))
         Dim rtf As String = File.ReadAllText(form.RTFFilePath)
         Assert.StartsWith("{\rtf1", rtf)
@@ -204,6 +208,26 @@ Public Class MainWindowTests
         Assert.Contains("SQL: ", rtf)
         Assert.Contains("SELECT * FROM NoSuchTable", rtf)
         Assert.Equal(0, CInt(Sql.Execute("ShopFails", "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'Extras'")))
+    End Sub
+
+    <Fact>
+    Public Sub FailingPostUpdateScriptFailsTheUpdate()
+        Sql.CreateShop("ShopPostFails", suppressBackup:=True)
+        Dim props = Sql.Props("ShopPostFails")
+        props.PostUpdateSQLFilePath = Path.GetTempFileName()
+        File.WriteAllText(props.PostUpdateSQLFilePath, "SELECT * FROM NoSuchTable")
+        Dim form = NewMain(props)
+        Dim failedShown As Boolean
+        RunMain(form, Sub()
+                          Answer("File Save Error", DialogResult.OK)
+                          Dim failed = FailedDialog()
+                          If failed Is Nothing Then Return
+                          failedShown = True
+                          Post(AddressOf failed.btnOK.PerformClick)
+                      End Sub)
+
+        Assert.True(failedShown)
+        Assert.Equal(0, CInt(SqlServerFixture.RegistryResult("ShopPostFails")))
     End Sub
 
     <Fact>

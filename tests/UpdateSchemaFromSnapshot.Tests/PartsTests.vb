@@ -31,6 +31,9 @@ Public Class PartsTests
     Public Sub ConnectionStringsForSqlClientAndOdbc()
         Dim details As New clsSQLServerDetails With {.Location = "srv", .Port = 1433, .IncludePort = True, .Database = "Db", .UserName = "u", .Password = "p"}
         Assert.Equal("Data Source=srv,1433;Initial Catalog=Db;User ID=u;Pwd=p;Trusted_Connection=False;", details.GetSQLConnectionString())
+        details.Password = "p;Database=x"
+        Assert.Equal(details.Password, New SqlConnectionStringBuilder(details.GetSQLConnectionString()).Password)
+        Assert.EndsWith(";Pwd={p;Database=x};", details.GetSQLConnectionString(clsSQLServerDetails.SQLStringTypeEnum.SQLODBC))
         details.IncludePort = False
         details.UseIntegratedSecurity = True
         Assert.Equal("Data Source=srv;Initial Catalog=Db;Integrated Security=SSPI;", details.GetSQLConnectionString())
@@ -85,6 +88,7 @@ Public Class PartsTests
         Assert.Equal("Tomorrow at 2:30 PM", ReusableCode.FriendlyDateString(at.AddDays(1)))
         Assert.Equal("Yesterday at 2:30 PM", ReusableCode.FriendlyDateString(at.AddDays(-1)))
         Assert.Equal(at.AddDays(5).ToString(ReusableCode.strLongDateAndTimeFormat), ReusableCode.FriendlyDateString(at.AddDays(5)))
+        Assert.Equal(at.ToString("yyyy-MM-dd") & " 14:30:00", at.ToString(ReusableCode.strSQLDateAndTime))
         Assert.Equal(5, ReusableCode.ChopNull(DBNull.Value, 5))
         Assert.Equal(1, ReusableCode.BooToInt(True))
         Assert.Equal(ReusableCode.TimePositionEnum.InTheFuture, ReusableCode.TimeState(Now.AddDays(2), DateInterval.Day))
