@@ -388,8 +388,9 @@ Public Class frmMain
                 If database Is Nothing Then _
                     Throw new Exception("The database " & Props.DatabaseDetails.Database & " doesn't exist on " & Props.DatabaseDetails.Location, databaseException)
                 ' strPath is prefixed as-is, so it has to end with a directory separator. The
-                ' upper-cased timestamp uses hh, a 12-hour clock with no AM/PM marker.
-                strBackup = strPath & database.Name.ToUpper() & "_PREUPDATE_BACKUP_" & Now.ToString("dd-MMM-yyyy hhmm").ToUpper() &
+                ' upper-cased timestamp uses HH, a 24-hour clock, so an afternoon backup does not
+                ' overwrite the morning's.
+                strBackup = strPath & database.Name.ToUpper() & "_PREUPDATE_BACKUP_" & Now.ToString("dd-MMM-yyyy HHmm").ToUpper() &
                             ".BAK"
             End With
 
