@@ -193,9 +193,7 @@ Public Class frmMain
         Dim server As Server, database As Database
         Dim sqlConnection As ServerConnection
         Dim booInTransaction As Boolean
-        Dim _
-            ServerConnectionString As _
-                String
+        Dim ServerConnectionString As String
         Dim sqlString As String, databaseException As Exception = Nothing
         Dim statements() As String
         'swap to decimal so fractions are returned in division
@@ -214,10 +212,7 @@ Public Class frmMain
 
             ' Location alone, or with ", port" appended when IncludePort is set, e.g. "DBSERVER,
             ' 1433".
-            _
-                ServerConnectionString =
-                    Props.DatabaseDetails.Location &
-                    IIf(Props.DatabaseDetails.IncludePort, (", " & Props.DatabaseDetails.Port.ToString()), "")
+            ServerConnectionString = Props.DatabaseDetails.Location & IIf(Props.DatabaseDetails.IncludePort, (", " & Props.DatabaseDetails.Port.ToString()), "")
             If Props.DatabaseDetails.UseIntegratedSecurity Then
                 sqlConnection = New ServerConnection(ServerConnectionString)
             Else
@@ -277,9 +272,7 @@ Public Class frmMain
                         intCurrentCommand = intCurrentCommand + 1
                         ' Decimal keeps the fraction: with 3 batches, after the first, 1 / 3 * 100
                         ' = 33.33, shown as 33.
-                        newValue =
-                            intCurrentCommand _
-                            / intNumCommands * 100
+                        newValue = intCurrentCommand / intNumCommands * 100
 
                         ProgressBar.Value1 = Convert.ToInt32(newValue)
                         Application.DoEvents()
@@ -337,9 +330,7 @@ Public Class frmMain
     Public Function BackupDatabase(ByVal strPath As String) As Exception
         Dim server As Server
         Dim sqlConnection As ServerConnection
-        Dim _
-            ServerConnectionString As _
-                String
+        Dim ServerConnectionString As String
         Dim database As Database
         Dim databaseException As Exception = Nothing, strBackup As String
         Dim booEnabledState As Boolean = Me.btnCancel.Enabled
@@ -365,10 +356,7 @@ Public Class frmMain
             Application.DoEvents()
 
             'Connect to server
-            _
-                ServerConnectionString =
-                    Props.DatabaseDetails.Location &
-                    IIf(Props.DatabaseDetails.IncludePort, (", " & Props.DatabaseDetails.Port.ToString()), "")
+            ServerConnectionString = Props.DatabaseDetails.Location & IIf(Props.DatabaseDetails.IncludePort, (", " & Props.DatabaseDetails.Port.ToString()), "")
 
             If Props.DatabaseDetails.UseIntegratedSecurity Then
                 sqlConnection = New ServerConnection(ServerConnectionString)
@@ -718,17 +706,11 @@ CheckFailure:
             ReusableCode.Wait(2000)
 
             Try
-                Dim _
-                    PROVIDER _
-                    As _
-                    New _
-                        Telerik.WinForms.Documents.FormatProviders.Rtf.RtfFormatProvider()
+                Dim PROVIDER As New Telerik.WinForms.Documents.FormatProviders.Rtf.RtfFormatProvider()
                 ' FileMode.CreateNew fails if the file exists. The name has minute resolution, so
                 ' two failures in the same minute reach the message box below.
                 Dim FILE As New System.IO.FileInfo(RTFFilePath)
-                Using STREAM As System.IO.Stream =
-                          FILE.Open(System.IO.FileMode.CreateNew,
-                                    System.IO.FileAccess.Write)
+                Using STREAM As System.IO.Stream = FILE.Open(System.IO.FileMode.CreateNew, System.IO.FileAccess.Write)
                     PROVIDER.Export(rtxtHidden.Document, STREAM)
                 End Using
             Catch ex As Exception
@@ -911,9 +893,7 @@ Loopback:
 
             ' The form moves only while it stays fully inside the primary screen with a 1-pixel
             ' margin. The horizontal check runs first, and failing it skips the vertical move too.
-            If I >= 1 And K <=
-               System.Windows.Forms.
-                   Screen.PrimaryScreen.Bounds.Width - 1 Then
+            If I >= 1 And K <= System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width - 1 Then
                 Me.Left = Me.Left - (XPos - e.X)
             Else
                 ' busy stays True until MouseUpCode, so after hitting an edge the drag stops until
@@ -922,9 +902,7 @@ Loopback:
                 Exit Sub
             End If
 
-            If J >= 1 And L <=
-               System.Windows.Forms.
-                   Screen.PrimaryScreen.Bounds.Height - 1 Then
+            If J >= 1 And L <= System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height - 1 Then
                 Me.Top = Me.Top - (YPos - e.Y)
             Else
                 busy = True
