@@ -155,7 +155,7 @@ Partial Class PercentageProgressBar
 			' x is centred within the inset width measured from zero, and y within the full
 			' control height.
 			Dim location As New Point(Convert.ToInt32((rect.Width / 2) - (len.Width / 2)), CInt((Height / 2) - (len.Height / 2)))
-			g.DrawString(text, ft, fontBrush, CType(location, PointF))
+			g.DrawString(text, ft, fontBrush, location)
 
 		End Using
 	End Sub

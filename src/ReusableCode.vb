@@ -124,7 +124,6 @@ Public Class ReusableCode
 		Try
 			'Bring me to front
 			Dim lHwnd As IntPtr = Form.Handle
-			Dim helper As New Win32Helper
 
                 ' A zero handle is skipped rather than passed to SetForegroundWindow.
                 If Not lHwnd.Equals(IntPtr.Zero) Then

@@ -180,7 +180,7 @@ Public Class frmMain
     End Sub
 
     Public Sub SetProgressBar(ByVal intVal As Integer)
-        UIQueue.Add(New UIQueueItem(UIQueueItem.QueueItemTypeEnum.ProgressBarValue, CLng(intVal)))
+        UIQueue.Add(New UIQueueItem(UIQueueItem.QueueItemTypeEnum.ProgressBarValue, intVal))
     End Sub
 
     ''' <summary>
@@ -195,7 +195,6 @@ Public Class frmMain
         Dim booInTransaction As Boolean
         Dim ServerConnectionString As String
         Dim sqlString As String, databaseException As Exception = Nothing
-        Dim statements() As String
         'swap to decimal so fractions are returned in division
         Dim intNumCommands As Decimal
         Dim intCurrentCommand As Decimal
@@ -557,10 +556,6 @@ Public Class frmMain
     ''' trailing GO yields a final empty element.
     ''' </summary>
     Public Function Regex_SQL_GO_Split(ByVal strText As String) As String()
-        Dim _
-            RegexStatement As _
-                New Regex(
-                    "\r+\sGO", (RegexOptions.Multiline Or RegexOptions.IgnorePatternWhitespace Or RegexOptions.IgnoreCase))
         Return Regex.Split(strText, "\r+\sGO",
                            (RegexOptions.Multiline Or RegexOptions.IgnorePatternWhitespace Or RegexOptions.IgnoreCase))
     End Function
@@ -682,7 +677,6 @@ Retakeschema:
                 AddStatusText(False, SharedInfo.strCallingSQL, clsRedgateSchemaCompare.StatusType.SmallText, Drawing.Color.Red)
             End If
             booFailed = True
-            Dim intCount As Integer = UIQueue.Count
             Do Until UIQueue.Count = 0
                 Application.DoEvents()
             Loop
@@ -1089,9 +1083,8 @@ Loopback:
         'Make a running note of the various current formats that we have over time, and use them to streamline syles and hence produce a valid rtf file size
 
         'Set the formats that we want or need to be toggling on or off
-        Dim _Format As New clsFormat With {.CurrentColour = colour}
-        _Format.CurrentWeight = IIf(type = clsRedgateSchemaCompare.StatusType.Header, FontWeights.Bold, FontWeights.Regular)
-        Dim NewFormat As clsFormat = _Format
+        Dim NewFormat As New clsFormat With {.CurrentColour = colour}
+        NewFormat.CurrentWeight = IIf(type = clsRedgateSchemaCompare.StatusType.Header, FontWeights.Bold, FontWeights.Regular)
 
         With rTemp
             'Instantiate RichTextBoxEditor if it hasn't been done before
@@ -1132,10 +1125,8 @@ Loopback:
             ctrl.Document.CaretPosition.MoveToLastPositionInDocument()
 
             'Arm ourselves with the most current formatting Then
-            Dim iFormat As clsFormat = NewFormat.Clone
-
             'Store the text in its formatting style - does not need new editor object with concatenation
-            .Format = iFormat
+            .Format = NewFormat.Clone
             ' Clone gives the stored format its own object, separate from NewFormat.
             .BuiltUpText = ""
 
