@@ -183,7 +183,6 @@ Public Class clsRedgateSchemaCompare
 			Opts = Options.Default
 			Opts.Plus(Options.IgnoreExtendedProperties)
 			Opts.Plus(Options.IgnoreUsers)
-			Opts.Plus(Options.IgnoreUsers)
 			Opts.Plus(Options.IgnorePermissions)
 			Opts.Plus(Options.IgnoreUserProperties)
 			Opts.Plus(Options.IgnoreFullTextIndexing)
@@ -211,9 +210,6 @@ Public Class clsRedgateSchemaCompare
 
 			Application.DoEvents()
 			MainForm.AddStatusText(False, "Comparison successful. " & dblDiffCount.ToString("#,0") & " differences were found." & vbCrLf, StatusType.Header, ColorTranslator.FromWin32(RGB(77, 73, 72)))
-
-			'Check for cancellation
-			If Cancel = True Then Return Nothing
 
 			'Check for cancellation
 			If Cancel = True Then Return Nothing
