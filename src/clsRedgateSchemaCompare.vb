@@ -17,7 +17,7 @@ Imports Telerik.WinControls
 Public Class clsRedgateSchemaCompare
 	Private booIncludeStoredProcs As Boolean
 
-	Private objD As clsSQLServerDetails
+	Private objDatabaseDetails As clsSQLServerDetails
 	Private booCancel As Boolean
 	''' <summary>
 	''' Each worker writes its exception into one of these fields through a ByRef argument. Nothing
@@ -83,10 +83,10 @@ Public Class clsRedgateSchemaCompare
 			dbSource = New Database()
 			dbDest = New Database()
 
-			If D.UseIntegratedSecurity Then
-				dbDest.ConnectionProperties = New ConnectionProperties(D.Location & IIf(D.IncludePort, "," & D.Port, ""), D.Database)
+			If DatabaseDetails.UseIntegratedSecurity Then
+				dbDest.ConnectionProperties = New ConnectionProperties(DatabaseDetails.Location & IIf(DatabaseDetails.IncludePort, "," & DatabaseDetails.Port, ""), DatabaseDetails.Database)
 			Else
-				dbDest.ConnectionProperties = New ConnectionProperties(D.Location & IIf(D.IncludePort, "," & D.Port, ""), D.Database, D.UserName, D.Password)
+				dbDest.ConnectionProperties = New ConnectionProperties(DatabaseDetails.Location & IIf(DatabaseDetails.IncludePort, "," & DatabaseDetails.Port, ""), DatabaseDetails.Database, DatabaseDetails.UserName, DatabaseDetails.Password)
 			End If
 
 			' Set status callbacks
@@ -102,7 +102,7 @@ Public Class clsRedgateSchemaCompare
 			MainForm.AddStatusText(False, "Attempting to read from snapshot file...", StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
 
 			'Store the number of differences found
-			Dim dblDiffCount As Long = 0
+			Dim lngDiffCount As Long = 0
 
 			'Ensure the complete flags are false
 			booDestComplete = False
@@ -148,7 +148,7 @@ Public Class clsRedgateSchemaCompare
 
 			'----- Step 2: -----
 			'Attempt to connect to SQL Server
-			MainForm.AddStatusText(False, "Attempting to connect to " & D.Database & " on " & D.Location & "...", StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
+			MainForm.AddStatusText(False, "Attempting to connect to " & DatabaseDetails.Database & " on " & DatabaseDetails.Location & "...", StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
 			Try
 				ThreadPool.QueueUserWorkItem(AddressOf DestRegister)
 			Catch Ex As Exception
@@ -178,7 +178,7 @@ Public Class clsRedgateSchemaCompare
 
 			'----- Step 3: -----
 			'Start comparison
-			MainForm.AddStatusText(False, "Attempting to compare your " & D.Database & " database with a snapshot...", StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
+			MainForm.AddStatusText(False, "Attempting to compare your " & DatabaseDetails.Database & " database with a snapshot...", StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
 			' -- Comparison stage -- 
 			Opts = Options.Default
 			Opts.Plus(Options.IgnoreExtendedProperties)
@@ -205,11 +205,11 @@ Public Class clsRedgateSchemaCompare
 				End If
 
 				MainForm.AddStatusText(False, String.Format("{0} {1} {2}", Diff.Type.ToString(), Diff.DatabaseObjectType.ToString(), Diff.Name), StatusType.SmallText, Color.SkyBlue)
-				dblDiffCount += 1
+				lngDiffCount += 1
 			Next
 
 			Application.DoEvents()
-			MainForm.AddStatusText(False, "Comparison successful. " & dblDiffCount.ToString("#,0") & " differences were found." & vbCrLf, StatusType.Header, ColorTranslator.FromWin32(RGB(77, 73, 72)))
+			MainForm.AddStatusText(False, "Comparison successful. " & lngDiffCount.ToString("#,0") & " differences were found." & vbCrLf, StatusType.Header, ColorTranslator.FromWin32(RGB(77, 73, 72)))
 
 			'Check for cancellation
 			If Cancel = True Then Return Nothing
@@ -251,12 +251,12 @@ Public Class clsRedgateSchemaCompare
 				Return WorkBuildingEx
 			End If
 
-			MainForm.AddStatusText(False, "Attempting to execute the SQL script to update " & D.Database & " on " & D.Location & vbCrLf, StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
+			MainForm.AddStatusText(False, "Attempting to execute the SQL script to update " & DatabaseDetails.Database & " on " & DatabaseDetails.Location & vbCrLf, StatusType.Header, ColorTranslator.FromWin32(RGB(215, 0, 105)))
 
 			Try
 				' The server details travel as the work item's state object and are cast back in
 				' StartBlockExec.
-				ThreadPool.QueueUserWorkItem(AddressOf StartBlockExec, D)
+				ThreadPool.QueueUserWorkItem(AddressOf StartBlockExec, DatabaseDetails)
 			Catch Ex As Exception
 				Return Ex
 			End Try
@@ -413,12 +413,12 @@ Public Class clsRedgateSchemaCompare
 	''' Supplies the location, port, database and credentials. If it is unset, StartSchemaCompare
 	''' returns the resulting exception.
 	''' </summary>
-	Public Property D() As clsSQLServerDetails
+	Public Property DatabaseDetails() As clsSQLServerDetails
 		Get
-			Return objD
+			Return objDatabaseDetails
 		End Get
 		Set(value As clsSQLServerDetails)
-			objD = value
+			objDatabaseDetails = value
 		End Set
 	End Property
 

@@ -97,33 +97,33 @@ Public Class clsSQLServerDetails
     ''' </summary>
     Public Function GetSQLConnectionString(Optional ReturnType As SQLStringTypeEnum = SQLStringTypeEnum.SQLClient) As String
 
-        Dim GetSQLStringRet As String = ""
+        Dim GetSQLConnectionStringRet As String = ""
 
         Select Case ReturnType
             Case SQLStringTypeEnum.SQLClient    ' ... use SQLClient connection type (System.Data.SqlClient)
-                GetSQLStringRet = "Data Source=" & Location & IIf(IncludePort, "," & Port, "") & _
+                GetSQLConnectionStringRet = "Data Source=" & Location & IIf(IncludePort, "," & Port, "") & _
                     ";Initial Catalog=" & Database
 
                 ' With integrated security the Windows account is used, and UserName and Password
                 ' are left out.
                 If UseIntegratedSecurity Then
-                    GetSQLStringRet = GetSQLStringRet & ";Integrated Security=SSPI;"
+                    GetSQLConnectionStringRet = GetSQLConnectionStringRet & ";Integrated Security=SSPI;"
                 Else
-                    GetSQLStringRet = GetSQLStringRet & _
+                    GetSQLConnectionStringRet = GetSQLConnectionStringRet & _
                         KeyValue("User ID", UserName) & KeyValue("Pwd", Password) & ";Trusted_Connection=False;"
                 End If
 
             Case SQLStringTypeEnum.SQLODBC     ' ... use odbc connection type (System.Data.ODBC)
                 If UseIntegratedSecurity Then
-                    GetSQLStringRet = "Driver={SQL Native Client};Server=" & Location & IIf(IncludePort, "," & Port, "") & _
+                    GetSQLConnectionStringRet = "Driver={SQL Native Client};Server=" & Location & IIf(IncludePort, "," & Port, "") & _
                         ";Database=" & Database & ";Trusted_Connection=Yes;"
                 Else
-                    GetSQLStringRet = "Driver={SQL Native Client};Server=" & Location & IIf(IncludePort, "," & Port, "") & _
+                    GetSQLConnectionStringRet = "Driver={SQL Native Client};Server=" & Location & IIf(IncludePort, "," & Port, "") & _
                         ";Database=" & Database & KeyValue("Uid", UserName, True) & KeyValue("Pwd", Password, True) & ";"
                 End If
         End Select
 
-        Return GetSQLStringRet
+        Return GetSQLConnectionStringRet
 
     End Function
 
@@ -158,30 +158,30 @@ Public Class clsSQLServerDetails
     ''' each attempt in a message box. Returns True only if Open succeeded.
     ''' </summary>
     Public Function TestConnection() As Boolean
-        Dim TestConectionRet As Boolean = False
+        Dim TestConnectionRet As Boolean = False
 
-        Dim cbr As New SqlConnection
-        Dim mstrErr As String = ""
+        Dim conn As New SqlConnection
+        Dim strErr As String = ""
         Do
             Try
                 ' ConnectionString can only be set while the connection is closed, so each pass
                 ' closes first.
-                CloseConnection(cbr)
+                CloseConnection(conn)
 
-                cbr.ConnectionString = GetSQLConnectionString
-                cbr.Open()
+                conn.ConnectionString = GetSQLConnectionString
+                conn.Open()
 
-                TestConectionRet = True
+                TestConnectionRet = True
             Catch ex As Exception
-                mstrErr = ex.Message
+                strErr = ex.Message
             End Try
 
-            If TestConectionRet Then
+            If TestConnectionRet Then
                 Telerik.WinControls.RadMessageBox.Show(MainForm, "Connection Successful.", "Succeeded", MessageBoxButtons.OK, Telerik.WinControls.RadMessageIcon.Info)
                 Exit Do
             Else
                 ' Cancel or closing the box ends the loop with False.
-                If Not Telerik.WinControls.RadMessageBox.Show(MainForm, "Connection Failed. " + mstrErr, "Failure", MessageBoxButtons.RetryCancel, Telerik.WinControls.RadMessageIcon.Exclamation) = Windows.Forms.DialogResult.Retry Then
+                If Not Telerik.WinControls.RadMessageBox.Show(MainForm, "Connection Failed. " + strErr, "Failure", MessageBoxButtons.RetryCancel, Telerik.WinControls.RadMessageIcon.Exclamation) = Windows.Forms.DialogResult.Retry Then
                     Exit Do
                 End If
             End If
@@ -189,15 +189,15 @@ Public Class clsSQLServerDetails
 
         ' Close errors are ignored and Dispose runs either way.
         Try
-            cbr.Close()
+            conn.Close()
         Catch
         Finally
 
-            cbr.Dispose()
+            conn.Dispose()
 
         End Try
 
-        Return TestConectionRet
+        Return TestConnectionRet
 
     End Function
 

@@ -130,9 +130,9 @@ Public Class frmMain
         ''' buffered text".
         ''' </summary>
         Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-            Dim objT As clsFormat = TryCast(obj, clsFormat)
-            If objT Is Nothing Then Return 0
-            If objT.CurrentColour = Me.CurrentColour AndAlso objT.CurrentWeight = Me.CurrentWeight Then
+            Dim objFormat As clsFormat = TryCast(obj, clsFormat)
+            If objFormat Is Nothing Then Return 0
+            If objFormat.CurrentColour = Me.CurrentColour AndAlso objFormat.CurrentWeight = Me.CurrentWeight Then
                 Return -1
             Else
                 Return 0
@@ -647,7 +647,7 @@ Retakeschema:
             ' compare.
             Schema = New clsRedgateSchemaCompare
             With Schema
-                .D = Props.DatabaseDetails
+                .DatabaseDetails = Props.DatabaseDetails
                 Application.DoEvents()
                 .IncludeStoredProcs = False
 
@@ -783,7 +783,7 @@ Loopback:
         End If
     End Sub
 
-    Private Sub frmMDIStatus_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Try
             'Sort out our captions after the update is complete
             lblCompletionCaption.Visible = False
@@ -867,27 +867,27 @@ Loopback:
 
     ''' <summary>
     ''' Drags the form by whichever control received the mouse. XPos and YPos are offsets within
-    ''' that control, which moves with the form. E.g. Left 10, XPos 50, e.X 30 gives I = 10 - 20 =
+    ''' that control, which moves with the form. E.g. Left 10, XPos 50, e.X 30 gives sngLeft = 10 - 20 =
     ''' -10, so no move.
     ''' </summary>
     Public Sub MouseMoveCode(ByVal e As System.Windows.Forms.MouseEventArgs)
-        Dim I, J, K, L As Single
+        Dim sngLeft, sngTop, sngRight, sngBottom As Single
 
-        I = Me.Left
-        J = Me.Top
-        K = Me.Left + Me.Width
-        L = Me.Top + Me.Height
+        sngLeft = Me.Left
+        sngTop = Me.Top
+        sngRight = Me.Left + Me.Width
+        sngBottom = Me.Top + Me.Height
 
         If e.Button = Windows.Forms.MouseButtons.Left And busy = False Then
             busy = True
-            I = I - (XPos - e.X)
-            J = J - (YPos - e.Y)
-            K = K - (XPos - e.X)
-            L = L - (YPos - e.Y)
+            sngLeft = sngLeft - (XPos - e.X)
+            sngTop = sngTop - (YPos - e.Y)
+            sngRight = sngRight - (XPos - e.X)
+            sngBottom = sngBottom - (YPos - e.Y)
 
             ' The form moves only while it stays fully inside the primary screen with a 1-pixel
             ' margin. The horizontal check runs first, and failing it skips the vertical move too.
-            If I >= 1 And K <= System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width - 1 Then
+            If sngLeft >= 1 And sngRight <= System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width - 1 Then
                 Me.Left = Me.Left - (XPos - e.X)
             Else
                 ' busy stays True until MouseUpCode, so after hitting an edge the drag stops until
@@ -896,7 +896,7 @@ Loopback:
                 Exit Sub
             End If
 
-            If J >= 1 And L <= System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height - 1 Then
+            If sngTop >= 1 And sngBottom <= System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height - 1 Then
                 Me.Top = Me.Top - (YPos - e.Y)
             Else
                 busy = True
@@ -1076,9 +1076,9 @@ Loopback:
     End Sub
 
     Private Sub AddLog(ByVal ctrl As RadRichTextEditor, ByVal type As clsRedgateSchemaCompare.StatusType, ByVal colour As Drawing.Color, ByVal strText As String)
-        ' ConfigRichTextBox must already have registered ctrl; otherwise rTemp is Nothing and the
+        ' ConfigRichTextBox must already have registered ctrl; otherwise rSettings is Nothing and the
         ' With block fails.
-        Dim rTemp As RTFCurrentSettings = rtf_info.FirstOrDefault(Function(x) x.CTRLName = ctrl.Name)
+        Dim rSettings As RTFCurrentSettings = rtf_info.FirstOrDefault(Function(x) x.CTRLName = ctrl.Name)
 
         'Make a running note of the various current formats that we have over time, and use them to streamline syles and hence produce a valid rtf file size
 
@@ -1086,7 +1086,7 @@ Loopback:
         Dim NewFormat As New clsFormat With {.CurrentColour = colour}
         NewFormat.CurrentWeight = IIf(type = clsRedgateSchemaCompare.StatusType.Header, FontWeights.Bold, FontWeights.Regular)
 
-        With rTemp
+        With rSettings
             'Instantiate RichTextBoxEditor if it hasn't been done before
             If .DOCEditor Is Nothing Then
                 .DOCEditor = New RadDocumentEditor(ctrl.Document)
