@@ -69,7 +69,7 @@ Public Class AsyncDatabaseMethods
 			Dim SnapShotFile As String
 			' The snapshot is found through the application's base directory, so the working
 			' directory the program was started from does not matter.
-			SnapShotFile = AppDomain.CurrentDomain.BaseDirectory & "Snapshot.snp"
+			SnapShotFile = AppDir() & "Snapshot.snp"
 
 			'Load Target database platform
 			pstDatabase.LoadFromDisk(SnapShotFile, False)

@@ -595,7 +595,7 @@ Retakeschema:
         SharedInfo.strCallingSQL = ""
         Try
             'Carry out the pre-backup job...
-            RTFFilePath = System.AppDomain.CurrentDomain.BaseDirectory() & Now.ToString("dddd d MMMM yyyy h mm tt") & ".rtf"
+            RTFFilePath = AppDir() & Now.ToString(ReusableCode.strFileSaveFormat) & ".rtf"
 
             lblCompletionCaption.Text = ClosingCaption
             GetBackupInfo(booBackupRequired, strBackupPath)
